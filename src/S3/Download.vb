@@ -60,6 +60,11 @@ Public Class Download
         End Get
     End Property
 
+    Enum DownloadState
+        Idle = 0
+        InProgress = 1
+    End Enum
+
     ReadOnly Property BytesTransfered() As Long
         Get
             Return InternalBytesTransfered
@@ -1176,7 +1181,7 @@ DownloadFileToStreamFunctionCloseAndExit:
 
     Function BuildS3RequestURL(UseSSL As Boolean, RequestEndpoint As String, BucketName As String, KeyName As String, QueryString As String) As String
         'This function can be called by an external program that needs to know how to sign a request.
-        BuildS3RequestURL = BuildS3RequestURLShared(UseSSL, RequestEndpoint, BucketName, KeyName, QueryString)
+        BuildS3RequestURL = BuildAmazomURL(BucketName, KeyName, UseSSL, RequestEndpoint, QueryString)
     End Function
 
     ''' <summary>
