@@ -4,24 +4,13 @@
 # One server speaks HTTP on SYDAREX_S3_PORT (default 5080); the tests reach it through the
 # classes' Proxy property with Amazon-shaped URLs. A second one speaks HTTPS with a self-signed
 # certificate on SYDAREX_S3_SSL_PORT (default 5443).
-# The server closes every connection after its response. Since it is reached as a proxy, it says
-# so with Proxy-Connection too, the header a proxy's client (Mono's HttpWebRequest) reads.
+# stubs/s3_standin.py runs it, with two mends that it explains.
 # Usage: bash stubs/s3-standin.sh start | stop
 set -u
 http_port=${SYDAREX_S3_PORT:-5080}
 https_port=${SYDAREX_S3_SSL_PORT:-5443}
 state=${TMPDIR:-/tmp}/sydarex-s3-standin
-serve() {
-  python3 -c '
-import moto.server, werkzeug.serving
-send_header = werkzeug.serving.WSGIRequestHandler.send_header
-def send_header_as_proxy(self, keyword, value):
-    send_header(self, keyword, value)
-    if keyword == "Connection":
-        send_header(self, "Proxy-Connection", value)
-werkzeug.serving.WSGIRequestHandler.send_header = send_header_as_proxy
-moto.server.main()' -H localhost "$@"
-}
+serve() { python3 "$(dirname "$0")/s3_standin.py" -H localhost "$@"; }
 case "${1:-}" in
   start)
     mkdir -p "$state"
