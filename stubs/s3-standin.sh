@@ -10,13 +10,17 @@ set -u
 http_port=${SYDAREX_S3_PORT:-5080}
 https_port=${SYDAREX_S3_SSL_PORT:-5443}
 state=${TMPDIR:-/tmp}/sydarex-s3-standin
-serve() { python3 "$(dirname "$0")/s3_standin.py" -H localhost "$@"; }
+serve() { exec python3 "$(dirname "$0")/s3_standin.py" -H localhost "$@"; }
 case "${1:-}" in
   start)
+    if curl -s -o /dev/null "http://localhost:$http_port/" || curl -sk -o /dev/null "https://localhost:$https_port/"; then
+      echo "Port $http_port or $https_port already answers: stop that server first" >&2; exit 1
+    fi
     mkdir -p "$state"
     serve -p "$http_port" >"$state/http.log" 2>&1 & echo $! >"$state/http.pid"
     serve -p "$https_port" -s >"$state/https.log" 2>&1 & echo $! >"$state/https.pid"
     for _ in $(seq 1 60); do
+      kill -0 "$(cat "$state/http.pid")" 2>/dev/null && kill -0 "$(cat "$state/https.pid")" 2>/dev/null || break
       if curl -s -o /dev/null "http://localhost:$http_port/" && curl -sk -o /dev/null "https://localhost:$https_port/"; then
         echo "S3 stand-in: http://localhost:$http_port (proxy), https://localhost:$https_port"; exit 0
       fi
