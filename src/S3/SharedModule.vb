@@ -120,11 +120,15 @@ Module SharedModule
 
   Public Function DictionaryToString(ByVal MyDictionary As Dictionary(Of String, String)) As String
     If MyDictionary Is Nothing Then Return ""
-    Dim Pairs As New List(Of String)
-    For Each Pair As KeyValuePair(Of String, String) In MyDictionary
-      Pairs.Add(Pair.Key & ":" & Pair.Value)
+    Return JoinPairs(MyDictionary, ":", "   ")
+  End Function
+
+  Private Function JoinPairs(ByVal Pairs As IEnumerable(Of KeyValuePair(Of String, String)), ByVal Between As String, ByVal Separator As String) As String
+    Dim Joined As New List(Of String)
+    For Each Pair As KeyValuePair(Of String, String) In Pairs
+      Joined.Add(Pair.Key & Between & Pair.Value)
     Next
-    Return Join(Pairs.ToArray, "   ")
+    Return Join(Joined.ToArray, Separator)
   End Function
 
   Public Function FormatXML(ByVal XMLString As String) As String
@@ -284,11 +288,7 @@ Module SharedModule
       If Parameter.Key <> "Signature" Then Encoded.Add(New KeyValuePair(Of String, String)(Uri.EscapeDataString(Parameter.Key), Uri.EscapeDataString(Parameter.Value)))
     Next
     Encoded.Sort(Function(x, y) If(String.CompareOrdinal(x.Key, y.Key) <> 0, String.CompareOrdinal(x.Key, y.Key), String.CompareOrdinal(x.Value, y.Value)))
-    Dim Pairs As New List(Of String)
-    For Each Pair As KeyValuePair(Of String, String) In Encoded
-      Pairs.Add(Pair.Key & "=" & Pair.Value)
-    Next
-    Return Join(Pairs.ToArray, "&")
+    Return JoinPairs(Encoded, "=", "&")
   End Function
 
   Private Function GetHMACBase64(ByVal MyHMAC As System.Security.Cryptography.HMAC, ByVal AWSSecretAccessKey As String, ByVal Data As String) As String
