@@ -21,6 +21,7 @@ Public Class CalculateHashTests
         Assert.Equal("VLyrOF03TogBdsd9gdfajQ==", MyHash.CalculateMD5FromFile(PatternFile, 10, 19))
         Assert.Equal("54bcab385d374e880176c77d81d7da8d", MyHash.CalculateETagFromFile(PatternFile, 10, 19))
         Assert.Equal("c3a3674842d925c4a400b5b98383f894363e98bf1d328bba0dcf44852ae9a0e2", MyHash.CalculateSHA256FromFile(PatternFile, 10, 19))
+        Assert.Equal("c0c7364d3386a8ce75b3336dc1572feb03ceb69c649a958a26128d0234a60adc", MyHash.CalculateSHA256TreeHashFromFile(PatternFile, 0, 1499999))
     End Sub
 
     <Fact>

@@ -1039,8 +1039,8 @@ Label01:
 
             If Not Me.KeepGoing Then Return Nothing
 
-            ' read a part of stream
-            Dim pstream As New PartStreamWrapper(stream, MB)
+            ' read a part of stream, which ends at ByteRangeEnd when one is given
+            Dim pstream As New PartStreamWrapper(stream, If(ByteRangeEnd > -1, Math.Min(MB, ByteRangeEnd - stream.Position + 1), MB))
 
             ' compute the hash of the part
             Dim Hashx() As Byte = sha256.ComputeHash(pstream)
