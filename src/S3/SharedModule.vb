@@ -197,10 +197,7 @@ Module SharedModule
     For Each Header As KeyValuePair(Of String, String) In RequestHeaders
       SortedHeaders.Add(LCase(Header.Key), Trim(Header.Value))
     Next
-    Dim CanonicalHeaders As String = ""
-    For Each Header As KeyValuePair(Of String, String) In SortedHeaders
-      CanonicalHeaders &= Header.Key & ":" & Header.Value & vbLf
-    Next
+    Dim CanonicalHeaders As String = JoinPairs(SortedHeaders, ":", vbLf) & vbLf
     Dim SignedHeaders As String = Join(New List(Of String)(SortedHeaders.Keys).ToArray, ";")
     CanonicalString = RequestMethod & vbLf & MyUri.AbsolutePath & vbLf & GetCanonicalQueryString(MyUri.Query) & vbLf & CanonicalHeaders & vbLf & SignedHeaders & vbLf & PostDataHash
 
