@@ -215,19 +215,18 @@ Public Class REST
     InternalRequestURL = RequestURL
     InternalRequestMethod = Method
 
-    'If this property is left Nothing, the default behavior will be observed.
-    'If this property contains a reference to a procedure, that procedure will be called to 
-    '  validate the certificate
-    ServicePointManager.ServerCertificateValidationCallback = Nothing
-    If InternalIgnoreSSLCertificateErrors Then
-      InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Setting ServerCertificateValidationCallback" & vbNewLine
-      ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf SydaRex.S3.SharedModule.CertificateValidationCallBack)
-    End If
-
     ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
     'Make the WebRequest object and specify its URI
     MyRequest = WebRequest.Create(RequestURL)
+
+    'If this property is left Nothing, the default behavior will be observed.
+    'If this property contains a reference to a procedure, that procedure will be called to 
+    '  validate the certificate of this request alone
+    If InternalIgnoreSSLCertificateErrors Then
+      InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Setting ServerCertificateValidationCallback" & vbNewLine
+      MyRequest.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf SydaRex.S3.SharedModule.CertificateValidationCallBack)
+    End If
 
     InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Method=" & Method & vbNewLine
 
@@ -431,19 +430,16 @@ ErrorWasEncountered_MakeGetRequest:
     InternalRequestURL = RequestURL
     InternalRequestMethod = Method
 
-    'Sometimes if Nothing is not explicitely set when no certificate validation is desired,
-    '  validation errors can occur and IgnoreSSLCertificateErrors is not changed after
-    '  validation errors are no longer desired
-    ServicePointManager.ServerCertificateValidationCallback = Nothing
-    If InternalIgnoreSSLCertificateErrors Then
-      InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Setting ServerCertificateValidationCallback" & vbNewLine
-      ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf SydaRex.S3.SharedModule.CertificateValidationCallBack)
-    End If
-
     ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
     'Make the WebRequest object and specify its URI
     MyRequest = WebRequest.Create(RequestURL)
+
+    'The callback is set on this request alone, so other HTTPS requests keep their validation
+    If InternalIgnoreSSLCertificateErrors Then
+      InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Setting ServerCertificateValidationCallback" & vbNewLine
+      MyRequest.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf SydaRex.S3.SharedModule.CertificateValidationCallBack)
+    End If
 
     'Set up some properties on the web request
     MyRequest.AllowAutoRedirect = InternalAllowAutoRedirect

@@ -54,6 +54,31 @@ Public Class DownloadTests
         Dim MyDownload As Download = NewDownload()
         Assert.False(Fetch(MyDownload, NewName(), "items=0-9"))
         Assert.Equal(1111, MyDownload.ErrorNumber)
+        Assert.False(Fetch(MyDownload, NewName(), "bytes=0-5,7"))
+        Assert.Equal(1111, MyDownload.ErrorNumber)
+        Dim URL As String = ObjectURL(BucketName, "object.bin")
+        Assert.False(MyDownload.DownloadFileToStream(URL, "GET", New Dictionary(Of String, String) From {{"Range", "bytes=0-5,7"}}, Nothing))
+        Assert.Equal(1111, MyDownload.ErrorNumber)
+    End Sub
+
+    <Fact>
+    Public Sub AChunkedBodyWithoutContentLengthIsReadToItsEnd()
+        Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Listener.Start()
+        Dim Server As Threading.Tasks.Task = Threading.Tasks.Task.Run(
+            Sub()
+                Using Client As Net.Sockets.TcpClient = Listener.AcceptTcpClient(), Stream As Net.Sockets.NetworkStream = Client.GetStream()
+                    Stream.Read(New Byte(65535) {}, 0, 65536)
+                    Dim Reply() As Byte = System.Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Transfer-Encoding: chunked" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & "5" & vbCrLf & "Hello" & vbCrLf & "7" & vbCrLf & ", world" & vbCrLf & "0" & vbCrLf & vbCrLf)
+                    Stream.Write(Reply, 0, Reply.Length)
+                End Using
+            End Sub)
+        Dim LocalFileName As String = NewName()
+        Dim MyDownload As New Download
+        Assert.True(MyDownload.DownloadFile("http://127.0.0.1:" & CType(Listener.LocalEndpoint, Net.IPEndPoint).Port & "/", "GET", Nothing, LocalFileName, False), MyDownload.ErrorDescription)
+        Assert.Equal("Hello, world", Text(LocalFileName))
+        Server.Wait()
+        Listener.Stop()
     End Sub
 
     <Fact>
@@ -92,6 +117,9 @@ Public Class DownloadTests
         Using Reader As New StreamReader(ResponseStream)
             Assert.Equal(Content, Reader.ReadToEnd())
         End Using
+        Dim MyEstimate As New DownloadEstimate With {.Proxy = Proxy()}
+        Assert.True(MyEstimate.DownloadFileToStream(URL, "GET", SignedHeaders(URL, "GET"), ResponseStream), MyEstimate.ErrorDescription)
+        ResponseStream.Close()
     End Sub
 
     <Fact>
@@ -125,6 +153,7 @@ Public Class DownloadTests
     Public Sub IgnoreSSLCertificateErrorsAcceptsTheSelfSignedStandIn()
         Dim URL As String = "https://localhost:" & HttpsPort & "/"
         Dim MyREST As New REST, MyDownload As New Download
+        Dim PlainRequestFails = Sub() Assert.Throws(Of Net.WebException)(Sub() Net.WebRequest.Create(URL).GetResponse())
         Assert.False(MyREST.MakeRequest(URL, "GET", SignedHeaders(URL, "GET")))
         Assert.Equal(1003, MyREST.ErrorNumber)
         Assert.False(MyDownload.DownloadFile(URL, "GET", SignedHeaders(URL, "GET"), NewName(), False))
@@ -133,6 +162,8 @@ Public Class DownloadTests
         MyDownload.IgnoreSSLCertificateErrors = True
         Assert.True(MyREST.MakeRequest(URL, "GET", SignedHeaders(URL, "GET")), MyREST.ErrorDescription)
         Assert.Contains("ListAllMyBucketsResult", MyREST.ResponseString)
+        PlainRequestFails()
         Assert.True(MyDownload.DownloadFile(URL, "GET", SignedHeaders(URL, "GET"), NewName(), False), MyDownload.ErrorDescription)
+        PlainRequestFails()
     End Sub
 End Class

@@ -223,8 +223,8 @@ Public Class Download
      End Property
 
     ''' <summary>
-    ''' The flag is read at the start of each download. When True, that request installs
-    ''' CertificateValidationCallBack as the process-wide certificate callback.
+    ''' The flag is read at the start of each download. When True, that request alone installs
+    ''' CertificateValidationCallBack as its certificate callback.
     ''' </summary>
     Property IgnoreSSLCertificateErrors() As Boolean
         Get
@@ -346,21 +346,17 @@ Public Class Download
         InternalRequestURL = RequestURL
         InternalRequestMethod = Method
 
-        ' ServicePointManager settings apply to the whole process. The callback is cleared before
-        ' every request so that one left by an earlier request with IgnoreSSLCertificateErrors
-        ' does not carry over. Once set, it stays in place after this call until the next request
-        ' here clears it, and meanwhile it applies to every other HTTPS request in the process.
-        Net.ServicePointManager.ServerCertificateValidationCallback = Nothing
-        If InternalIgnoreSSLCertificateErrors Then
-            InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Setting ServerCertificateValidationCallback" & vbCrLf
-            Net.ServicePointManager.ServerCertificateValidationCallback = New Net.Security.RemoteCertificateValidationCallback(AddressOf CertificateValidationCallBack)
-        End If
-
-        ' This is also process-wide: from here on, every request in the process is limited to TLS
-        ' 1.2.
+        ' ServicePointManager settings apply to the whole process: from here on, every request in
+        ' the process is limited to TLS 1.2.
         Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
         MyRequest = Net.HttpWebRequest.Create(RequestURL)
+        ' The certificate callback is set on this request alone, so every other HTTPS request in
+        ' the process keeps its certificate checks.
+        If InternalIgnoreSSLCertificateErrors Then
+            InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Setting ServerCertificateValidationCallback" & vbCrLf
+            MyRequest.ServerCertificateValidationCallback = New Net.Security.RemoteCertificateValidationCallback(AddressOf CertificateValidationCallBack)
+        End If
         ' The ServicePoint is shared by all requests to the same host, so this limit of 50
         ' connections applies to them too.
         MyRequest.ServicePoint.ConnectionLimit = 50
@@ -437,15 +433,15 @@ Public Class Download
                     RangeArray = Split(RangeStartTemp, ",")
                     For i = 0 To RangeArray.Length - 1
                         ' Each comma-separated element is split on the dash. A suffix range such
-                        ' as "-500" has an empty start, fails IsNumeric and is reported as 1111.
-                        ' An open range such as "500-" has an empty end and takes the single-value
-                        ' path.
+                        ' as "-500" has an empty start, fails IsNumeric and is reported as 1111,
+                        ' and so is an element without a dash, such as the "7" of "0-5,7". An open
+                        ' range such as "500-" has an empty end and takes the single-value path.
                         RangeElementTemp = Split(Trim(RangeArray(i)), "-")
                         RangeStartTemp = Trim(RangeElementTemp(0))
-                        RangeEndTemp = Trim(RangeElementTemp(1))
+                        RangeEndTemp = If(UBound(RangeElementTemp) > 0, Trim(RangeElementTemp(1)), "")
 
                         If RangeEndTemp = "" Then
-                            If Not IsNumeric(RangeStartTemp) Then
+                            If Not IsNumeric(RangeStartTemp) Or UBound(RangeElementTemp) = 0 Then
                                 InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   The range value is not valid.      Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value & vbCrLf
                                 InternalErrorNumber = 1111
                                 InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value)
@@ -662,10 +658,10 @@ Public Class Download
         ' includes the wait for the first read.
         ArrayListBytes.Add(InternalBytesTransfered)
 
-        ' The loop runs until exactly ContentLength bytes have been read, not until the stream
-        ' ends. With a ContentLength of 0, or -1 when the response has no length header, no body
-        ' is read, the file is left empty, and the call still returns True.
-        Do While TotalBytesCountdown > 0
+        ' The loop runs until exactly ContentLength bytes have been read. With a ContentLength of
+        ' 0 no body is read. With -1, when the response has no length header, the countdown stays
+        ' negative and the loop runs until the stream ends.
+        Do While TotalBytesCountdown <> 0
             Try
                 ' A read interrupted by Abort or by ReadWriteTimeout throws and ends here as error
                 ' 1113.
@@ -698,6 +694,9 @@ Public Class Download
                     MyRequest.Abort()
                     GoTo DownloadFileFunctionCloseAndExit
                 End Try
+            ElseIf TotalBytesCountdown < 0 Then
+                'Without a length header the end of the stream is the end of the file.
+                Exit Do
             Else
                 'The read didn't return any bytes.  We didn't reach the end of the file.
                 'We also can't get to the stream any more.  This is a problem!
@@ -913,17 +912,15 @@ DownloadFileFunctionCloseAndExit:
         InternalRequestURL = RequestURL
         InternalRequestMethod = Method
 
-        ' These are the same process-wide settings as in DownloadFileFunction.
-        Net.ServicePointManager.ServerCertificateValidationCallback = Nothing
-        If InternalIgnoreSSLCertificateErrors Then
-            InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Setting ServerCertificateValidationCallback" & vbCrLf
-            Net.ServicePointManager.ServerCertificateValidationCallback = New Net.Security.RemoteCertificateValidationCallback(AddressOf CertificateValidationCallBack)
-        End If
-
+        ' These are the same settings as in DownloadFileFunction.
         Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
 
         MyRequest = Net.HttpWebRequest.Create(RequestURL)
+        If InternalIgnoreSSLCertificateErrors Then
+            InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Setting ServerCertificateValidationCallback" & vbCrLf
+            MyRequest.ServerCertificateValidationCallback = New Net.Security.RemoteCertificateValidationCallback(AddressOf CertificateValidationCallBack)
+        End If
         MyRequest.ServicePoint.ConnectionLimit = 50
         MyRequest.AllowWriteStreamBuffering = True
         MyRequest.AllowAutoRedirect = True
@@ -982,10 +979,10 @@ DownloadFileFunctionCloseAndExit:
                     For i = 0 To RangeArray.Length - 1
                         RangeElementTemp = Split(Trim(RangeArray(i)), "-")
                         RangeStartTemp = Trim(RangeElementTemp(0))
-                        RangeEndTemp = Trim(RangeElementTemp(1))
+                        RangeEndTemp = If(UBound(RangeElementTemp) > 0, Trim(RangeElementTemp(1)), "")
 
                         If RangeEndTemp = "" Then
-                            If Not IsNumeric(RangeStartTemp) Then
+                            If Not IsNumeric(RangeStartTemp) Or UBound(RangeElementTemp) = 0 Then
                                 InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   The range value is not valid.      Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value & vbCrLf
                                 InternalErrorNumber = 1111
                                 InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value)

@@ -10,9 +10,11 @@ Public Class DownloadEstimate
     Public Event ProgressUpdateEvent()
 
     Dim TransferStartTime As DateTime
-    Dim ProgressTicksArrayList As ArrayList
-    Dim ProgressBytesArrayList As ArrayList
+    Dim ProgressTicksArrayList As New ArrayList
+    Dim ProgressBytesArrayList As New ArrayList
     Dim TimerUpdateStatus As Timers.Timer
+    ' The timer's thread and the download's thread both use the two lists, one at a time.
+    Private ProgressLock As New Object
     Private LastProgressUpdate As DateTime
     Private LastProgressChanged As DateTime
 
@@ -103,13 +105,14 @@ Public Class DownloadEstimate
     'Handle events
     '=====================================================
 
-    Private Sub TimerUpdateStatus_Tick()
+    Private Sub TimerUpdateStatus_Tick(ByVal sender As Object, ByVal e As Timers.ElapsedEventArgs)
 
         'update current speed and remaining time
         Dim BeginTicks As Long
         Dim BeginBytes As Long
 
         ' At least two samples are needed before a speed can be measured.
+        SyncLock ProgressLock
         If (ProgressTicksArrayList.Count > 1) Then
 
             'remove any items more than 60 seconds ago
@@ -150,6 +153,7 @@ Public Class DownloadEstimate
             Dim txt As Long = DateDiff(DateInterval.Second, TransferStartTime, Now)
             InternalSecondsElapsed = txt
         End If
+        End SyncLock
         '====================================================
         'Raise Progress event
         If (InternalProgressUpdateMilliseconds > 0) Then
@@ -174,15 +178,19 @@ Public Class DownloadEstimate
     Private Sub MyDownload_StateChangedEvent() Handles MyBase.StateChangedEvent
         If (State = Download.DownloadState.InProgress) Then
             ' The starting sample makes speed count from the start of the transfer.
-            ProgressTicksArrayList.Add(DateTime.Now.Ticks)
-            ProgressBytesArrayList.Add(BytesTransfered)
+            SyncLock ProgressLock
+                ProgressTicksArrayList.Add(DateTime.Now.Ticks)
+                ProgressBytesArrayList.Add(BytesTransfered)
+            End SyncLock
             LastProgressUpdate = Now
             LastProgressChanged = Now
         End If
     End Sub
     Private Sub MyDownload_ProgressChangedEvent() Handles MyBase.ProgressChangedEvent
-        ProgressTicksArrayList.Add(DateTime.Now.Ticks)
-        ProgressBytesArrayList.Add(BytesTransfered)
+        SyncLock ProgressLock
+            ProgressTicksArrayList.Add(DateTime.Now.Ticks)
+            ProgressBytesArrayList.Add(BytesTransfered)
+        End SyncLock
         LastProgressChanged = Now
     End Sub
 
