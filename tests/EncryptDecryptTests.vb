@@ -18,7 +18,9 @@ Public Class EncryptDecryptTests
         Dim MyCrypt As New EncryptDecrypt
         Dim Encrypted As String = MyCrypt.EncryptTripleDESFromString("Grüße aus dem Süden", SecretKey, InitializationVector)
         Assert.NotEqual("", Encrypted)
+        Assert.DoesNotContain("Grüße", MyCrypt.LogData)
         Assert.Equal("Grüße aus dem Süden", MyCrypt.DecryptTripleDESFromString(Encrypted, SecretKey, InitializationVector))
+        Assert.DoesNotContain("Grüße", MyCrypt.LogData)
     End Sub
 
     <Fact>
@@ -47,6 +49,18 @@ Public Class EncryptDecryptTests
         Dim Encrypted As String = MyCrypt.EncryptTripleDESFromString("secret text", SecretKey, InitializationVector)
         Assert.Equal("", MyCrypt.DecryptTripleDESFromString(Encrypted, "GBcWFRQTEhEQDw4NDAsKCQgHBgUEAwIB", InitializationVector))
         Assert.Equal(1161, MyCrypt.ErrorNumber)
+        Dim EncryptedFile As String = NewName()
+        Assert.True(MyCrypt.EncryptTripleDESFromFile(NewFile(PatternBytes(1000)), EncryptedFile, SecretKey, InitializationVector))
+        Assert.False(MyCrypt.DecryptTripleDESFromFile(EncryptedFile, NewName(), "GBcWFRQTEhEQDw4NDAsKCQgHBgUEAwIB", InitializationVector))
+        Assert.Equal(1161, MyCrypt.ErrorNumber)
+    End Sub
+
+    <Fact>
+    Public Sub AKeyThatIsNotBase64GivesFalseAnd1151AndFreesTheInstance()
+        Dim MyCrypt As New EncryptDecrypt
+        Assert.False(MyCrypt.EncryptTripleDESFromFile(NewFile(PatternBytes(10)), NewName(), "not a key", InitializationVector))
+        Assert.Equal(1151, MyCrypt.ErrorNumber)
+        Assert.Equal(0, MyCrypt.State)
     End Sub
 
     <Fact>

@@ -163,6 +163,7 @@ Public Class EncryptDecrypt
         Dim BytesTotal As Long = FileStream.Length
 
 
+        Try
         'Create the symmetric algorithm with key and init vector
         Dim MySymmetricAlgorithm As System.Security.Cryptography.SymmetricAlgorithm
         MySymmetricAlgorithm = System.Security.Cryptography.SymmetricAlgorithm.Create("TripleDES")
@@ -215,6 +216,14 @@ Public Class EncryptDecrypt
         For Each LogItem In LogDataAL
             InternalLogData &= LogItem & vbCrLf
         Next LogItem
+        'The last block is written here, so a bad key or padding is reported and not lost in the clean up
+        CryptoStream_Renamed.FlushFinalBlock()
+        Catch ex As Exception
+            InternalLogData &= Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   Error during " & If(ShouldEncrypt, "encryption", "decryption") & "   Message=" & ex.Message & vbCrLf
+            InternalErrorNumber = If(ShouldEncrypt, 1151, 1161)
+            InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ex.Message)
+            Done = False
+        End Try
 
 CleanUp:
         'file stream clean up
@@ -256,7 +265,7 @@ CleanUp:
         InternalErrorNumber = 0
         InternalErrorDescription = ""
         InternalLogData = ""
-        InternalLogData &= Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   " & System.Reflection.MethodBase.GetCurrentMethod().Name & " starting   ClearString=" & ClearString & "   SecretKey=********" & "   InitializationVector=" & InitializationVector & vbCrLf
+        InternalLogData &= Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   " & System.Reflection.MethodBase.GetCurrentMethod().Name & " starting   ClearString=********" & "   SecretKey=********" & "   InitializationVector=" & InitializationVector & vbCrLf
         InternalLogData &= Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   Version=" & Version & vbCrLf
 
         Dim ReturnString As String = ""
@@ -369,7 +378,7 @@ CleanUp:
         RaiseEvent StateChangedEvent()
 
 
-        InternalLogData &= Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   " & System.Reflection.MethodBase.GetCurrentMethod().Name & " complete   Response=" & ReturnString & vbCrLf
+        InternalLogData &= Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   " & System.Reflection.MethodBase.GetCurrentMethod().Name & " complete   Response=********" & vbCrLf
         Return ReturnString
 
     End Function
