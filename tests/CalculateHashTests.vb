@@ -13,6 +13,7 @@ Public Class CalculateHashTests
         Assert.Equal("4d3870d4655ed773027a713ea136507d22e076248e0e9cc920a996039653b76f", MyHash.CalculateSHA256FromFile(PatternFile))
         Assert.Equal("186e3327ed973bf528e06d89a0759d8053bd91e67ef0efaf71741b96a980ddb3", MyHash.CalculateSHA256TreeHashFromFile(PatternFile))
         Assert.Equal("52a00754b8a2a71cc0167b2cba857c8e-3", MyHash.CalculateMultipartETagFromFile(PatternFile, 1048576))
+        Assert.Equal("7e4696ef25d5faececd853ce5e2a233b-1", MyHash.CalculateMultipartETagFromFile(NewFile(PatternBytes(1)), 1048576))
     End Sub
 
     <Fact>
@@ -40,6 +41,9 @@ Public Class CalculateHashTests
         Assert.StartsWith("Opening a file failed.   Message=", MyHash.ErrorDescription)
         Assert.Equal("", MyHash.CalculateSHA256TreeHashFromFile(NewName()))
         Assert.Equal(1007, MyHash.ErrorNumber)
+        Assert.Equal("", MyHash.CalculateMultipartETagFromFile(NewName(), 1048576))
+        Assert.Equal(1007, MyHash.ErrorNumber)
+        Assert.Equal(0, MyHash.State)
     End Sub
 
     <Fact>
@@ -58,6 +62,8 @@ Public Class CalculateHashTests
         Assert.Equal("", MyHash.CalculateSHA256FromFile(PatternFile))
         Assert.Equal(1008, MyHash.ErrorNumber)
         Assert.Equal(0, MyHash.State)
+        Assert.Equal("", MyHash.CalculateMultipartETagFromFile(PatternFile, 1048576))
+        Assert.Equal(1008, MyHash.ErrorNumber)
     End Sub
 
     <Fact>

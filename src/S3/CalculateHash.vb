@@ -1167,10 +1167,16 @@ Label01:
         Dim RangeEnd As Long
         ' This counts parts from 1 and, after the loop, holds the part count used in the suffix.
         Dim PartBegin As Integer
-        ' Get the file length
-        FileSize = MyFileSystemCaller.FileInfoLength(LocalFileName)
+        ' Get the file length. A file that can't be read gives 1007, no part and an empty result.
+        Try
+            FileSize = MyFileSystemCaller.FileInfoLength(LocalFileName)
+        Catch ex As Exception
+            InternalLogData = InternalLogData & Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   Error opening the file" & "   Message=" & ex.Message & vbCrLf
+            InternalErrorNumber = 1007
+            InternalErrorDescription = SharedModule.GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ex.Message)
+        End Try
         RangeBegin = 0
-        RangeEnd = 0
+        RangeEnd = -1
         PartBegin = 0
 
         ' Get the MD5 of each part
@@ -1198,8 +1204,9 @@ Label01:
             ' The helper opens and closes the file for every part. It sets BytesTotal to the size
             ' of the current part but keeps adding to BytesProcessed, so across parts
             ' BytesProcessed can exceed BytesTotal. A failing part sets ErrorNumber and returns an
-            ' empty array, so check ErrorNumber before using the result.
+            ' empty array, which ends the loop.
             HashBytes = CalculateHashFromFileFunction(LocalFileName, RangeBegin, RangeEnd, MyHashAlgorithm)
+            If InternalErrorNumber <> 0 Then Exit While
 
             ' concatenate the hashes
             AccumulatorHashBytes = CombineByteArray(AccumulatorHashBytes, HashBytes)
@@ -1225,6 +1232,8 @@ Label01:
 
         ' The suffix is the number of parts read, for example "-3" for the file above.
         Response = Response & "-" & PartBegin.ToString()
+        ' A part that failed or was aborted leaves ErrorNumber set, and the result is empty.
+        If InternalErrorNumber <> 0 Then Response = ""
 
         InternalState = 0
         InternalLogData = InternalLogData & Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   Raising StateChangedEvent" & "   State=" & CStr(InternalState) & vbCrLf
