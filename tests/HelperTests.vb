@@ -36,6 +36,13 @@ Public Class HelperTests
         Dim MyDate As New Date(2007, 3, 27, 19, 36, 42, 5, DateTimeKind.Utc)
         Assert.Equal("Tue, 27 Mar 2007 19:36:42 GMT", MyHelper.FormatDateRFC1123(MyDate))
         Assert.Equal("2007-03-27T19:36:42.005Z", MyHelper.FormatDateISO8601(MyDate))
+        Dim Culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("th-TH")
+            Assert.Equal("2007-03-27T19:36:42.005Z", MyHelper.FormatDateISO8601(MyDate))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Culture
+        End Try
     End Sub
 
     <Fact>

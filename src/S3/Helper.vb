@@ -118,8 +118,9 @@ Public Class Helper
 
     Public Function FormatDateISO8601(ByVal InputDate As DateTime) As String
         ' The "Z" is a literal and no conversion is done, so the caller must pass a UTC time. The
-        ' epoch formats as "1970-01-01T00:00:00.000Z".
-        Return InputDate.ToString("yyyy-MM-dd\THH:mm:ss.fff\Z")
+        ' invariant culture keeps the Gregorian year and the colons. The epoch formats as
+        ' "1970-01-01T00:00:00.000Z".
+        Return InputDate.ToString("yyyy-MM-dd\THH:mm:ss.fff\Z", Globalization.CultureInfo.InvariantCulture)
     End Function
 
     Public Function GetActiveTimeBias() As Int32
