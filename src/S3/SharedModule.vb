@@ -58,14 +58,14 @@ Module SharedModule
     Signature = Signature & OrigRequest.RequestUri.AbsolutePath ' url
     Dim Queries As String = OrigRequest.RequestUri.Query
     If Queries <> "" Then
-      ' Only valueless subresources and versionId parameters are kept. For example,
-      ' "?acl&max-keys=5" signs as "?acl".
-      Dim myqueries() As String = Split(Queries, "&")
+      ' Only valueless subresources and versionId parameters are kept, after one '?'. For
+      ' example, "?acl&max-keys=5" and "?max-keys=5&acl" both sign as "?acl".
+      Dim myqueries() As String = Split(Mid(Queries, 2), "&")
       Dim mytempstring As String = ""
       For i = LBound(myqueries) To UBound(myqueries)
         If myqueries(i) <> "" AndAlso (InStr(myqueries(i), "=") = 0 Or InStr(myqueries(i), "versionId") > 0) Then mytempstring = mytempstring & myqueries(i) & "&"
       Next
-      If mytempstring <> "" Then mytempstring = Left(mytempstring, Len(mytempstring) - 1)
+      If mytempstring <> "" Then mytempstring = "?" & Left(mytempstring, Len(mytempstring) - 1)
       Signature = Signature & mytempstring ' canonical resource
     End If
 
