@@ -5,6 +5,7 @@ Imports System.Security.Permissions
 Namespace S3
 Module FileIcon
     Private Declare Auto Function SHGetFileInfo Lib "shell32.dll" (ByVal pszPath As String, ByVal dwFileAttributes As Integer, ByRef psfi As SHFILEINFO, ByVal cbFileInfo As Integer, ByVal uFlags As Integer) As IntPtr
+    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
 
     Private Const SHGFI_ICON As Integer = &H100
     Private Const SHGFI_SMALLICON As Integer = &H1
@@ -42,7 +43,11 @@ Module FileIcon
 
         Try
             SHGetFileInfo(FileName, 0, MyShfileinfo, Marshal.SizeOf(MyShfileinfo), UFlags)
-            Return System.Drawing.Icon.FromHandle(MyShfileinfo.hIcon).ToBitmap
+            'The bitmap is a copy, so the icon and the shell's handle are released here
+            Using MyIcon As System.Drawing.Icon = System.Drawing.Icon.FromHandle(MyShfileinfo.hIcon)
+                GetFileIconPrivate = MyIcon.ToBitmap
+            End Using
+            DestroyIcon(MyShfileinfo.hIcon)
         Catch ex As Exception
         End Try
     End Function
