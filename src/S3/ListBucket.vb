@@ -343,6 +343,7 @@ Public Class ListBucket
 
       InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Processing ResponseString" & vbNewLine
 
+      Try
       Dim xdoc As XmlDocument = New XmlDocument()
       xdoc.LoadXml(MyREST.ResponseString)
       Dim xnsm As XmlNamespaceManager = New XmlNamespaceManager(xdoc.NameTable)
@@ -457,6 +458,14 @@ Public Class ListBucket
         Me.InternalBucketItemsArrayList.Add(ItemObject)
 
       Next
+      Catch ex As Exception
+        ' A body that is not XML, or lacks an element read above, ends the listing here.
+        InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Processing ResponseString failed   Message=" & ex.Message & vbNewLine
+        Response = False
+        InternalErrorNumber = 1171
+        InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ex.Message)
+        Exit While
+      End Try
 
       'notify the developer of our progress
       InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Raising ProgressChangedEvent   BucketItemsArrayList.Count=" & InternalBucketItemsArrayList.Count & vbNewLine
