@@ -755,7 +755,7 @@ ErrorWasEncountered_MakeRequest:
   End Function
 
   Public Function BuildS3RequestURL(ByVal UseSSL As Boolean, ByVal RequestEndpoint As String, ByVal BucketName As String, ByVal KeyName As String, ByVal QueryString As String) As String
-    Return BuildAmazomURL(BucketName, KeyName, UseSSL, RequestEndpoint, QueryString)
+    Return BuildAmazonURL(BucketName, KeyName, UseSSL, RequestEndpoint, QueryString)
   End Function
 
   Public Function GetAWS3AuthorizationValue(ByVal AWSAccessKeyId As String, ByVal AWSSecretAccessKey As String, ByVal AmzDate As String) As String

@@ -1178,7 +1178,7 @@ DownloadFileToStreamFunctionCloseAndExit:
 
     Function BuildS3RequestURL(UseSSL As Boolean, RequestEndpoint As String, BucketName As String, KeyName As String, QueryString As String) As String
         'This function can be called by an external program that needs to know how to sign a request.
-        BuildS3RequestURL = BuildAmazomURL(BucketName, KeyName, UseSSL, RequestEndpoint, QueryString)
+        BuildS3RequestURL = BuildAmazonURL(BucketName, KeyName, UseSSL, RequestEndpoint, QueryString)
     End Function
 
     ''' <summary>

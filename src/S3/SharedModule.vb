@@ -1,7 +1,7 @@
 Namespace S3
 Module SharedModule
 
-	Public Function BuildAmazomURL(ByVal BucketName As String, ByVal AmazonFileName As String, ByVal UseSSL As Boolean, ByVal DomainName As String, ByVal QueryString As String) As String
+	Public Function BuildAmazonURL(ByVal BucketName As String, ByVal AmazonFileName As String, ByVal UseSSL As Boolean, ByVal DomainName As String, ByVal QueryString As String) As String
 		BucketName = Trim(BucketName)
 
 		'build the URL
@@ -74,7 +74,7 @@ Module SharedModule
     Dim StringSignature As String = Convert.ToBase64String(HMACSHA1_Provider.ComputeHash(System.Text.Encoding.UTF8.GetBytes(Signature)))
 
     '--- add the authorization header ---
-    CType(OrigRequest.Headers, Specialized.NameValueCollection)("Authorization") = "AWS " & AmazonAccessKeyID & ":" & StringSignature
+    OrigRequest.Headers("Authorization") = "AWS " & AmazonAccessKeyID & ":" & StringSignature
   End Sub
   Public Function CertificateValidationCallBack(ByVal sender As Object, ByVal cert As Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As Security.Cryptography.X509Certificates.X509Chain, ByVal SslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
     ' This is installed only when IgnoreSSLCertificateErrors is True, so every server certificate
