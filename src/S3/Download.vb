@@ -252,7 +252,7 @@ Public Class Download
                     ByVal AppendToFile As Boolean) As Boolean
         'This function downloads data to a file using streams.
 
-        If InternalState <> 0 Then Throw New Exception(System.Reflection.MethodBase.GetCurrentMethod.ReflectedType.Name() & "." & System.Reflection.MethodBase.GetCurrentMethod.Name & "   " & "An operation is in progress.  Abort the current operation or create a new instance of the class.  State=" & State)
+        If InternalState <> DownloadState.Idle Then Throw New Exception(System.Reflection.MethodBase.GetCurrentMethod.ReflectedType.Name() & "." & System.Reflection.MethodBase.GetCurrentMethod.Name & "   " & "An operation is in progress.  Abort the current operation or create a new instance of the class.  State=" & State)
 
         ' The reset comes after the state check, so a call rejected during a running operation
         ' does not wipe that operation's results.
@@ -291,15 +291,15 @@ Public Class Download
                     ByVal AppendToFile As Boolean) As Boolean
         'This function downloads data to a file using streams.
 
-        Dim EncodedCharacterSet As String
-        Dim CurrentByteNumber As Integer
-        Dim HeaderEnumerator As Object
+        Dim ValidCharacters As String
+        Dim ValueIndex As Integer
+        Dim HeaderKey As Object
         Dim ResponseStream As IO.Stream
         Dim FileStream As IO.Stream
-        Dim ResponseHeaderEnumerator As Object
+        Dim ResponseHeaderKey As Object
         Dim ErrorResponseStream As IO.Stream
         Dim StreamData As String
-        Dim KeyValuePairEnumerator As Generic.KeyValuePair(Of String, String)
+        Dim ExtraRequestHeader As Generic.KeyValuePair(Of String, String)
         Dim RangeArray As String()
         Dim RangeElementTemp As String()
         Dim i As Integer
@@ -326,7 +326,7 @@ Public Class Download
         Dim FirstBytes As Long
         Dim LastTicks As Long
         Dim LastBytes As Long
-        Dim TimeSpan1 As TimeSpan
+        Dim ElapsedTime As TimeSpan
         Dim NumberOfBytes As Long
         Dim DesiredBytes As Long
         Dim DesiredTime As Double
@@ -338,7 +338,7 @@ Public Class Download
         DownloadFileFunction = True
         ' State stays 1 until the cleanup label, so the check in DownloadFile and
         ' DownloadFileToStream rejects an overlapping call on this instance.
-        InternalState = 1
+        InternalState = DownloadState.InProgress
 
         InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Raising StateChangedEvent   State=" & InternalState & vbCrLf
         RaiseEvent StateChangedEvent()
@@ -373,20 +373,20 @@ Public Class Download
         MyRequest.Credentials = Net.CredentialCache.DefaultCredentials
 
         If ExtraRequestHeaders IsNot Nothing Then
-            EncodedCharacterSet = " !""#$%&'()*+,-./0123456789:;<=>?@ABCDEFGHIJKLMNOPQRSTUVWXYZ[\]^_`abcdefghijklmnopqrstuvwxyz{|}~"
+            ValidCharacters = " !""#$%&'()*+,-./0123456789:;<=>?@ABCDEFGHIJKLMNOPQRSTUVWXYZ[\]^_`abcdefghijklmnopqrstuvwxyz{|}~"
 
-            For Each KeyValuePairEnumerator In ExtraRequestHeaders
+            For Each ExtraRequestHeader In ExtraRequestHeaders
                 'Each line in the extra request headers is a keyvaluepair of one header.
                 'Scan the value of each header for invalid characters.
-                For CurrentByteNumber = 1 To Len(KeyValuePairEnumerator.Value)
-                    ' Every character of the value must be in EncodedCharacterSet, the printable
+                For ValueIndex = 1 To Len(ExtraRequestHeader.Value)
+                    ' Every character of the value must be in ValidCharacters, the printable
                     ' ASCII characters from space to tilde. Tab, CR, LF and any non-ASCII
                     ' character fail with 1001. An empty value passes, header names are not
                     ' checked, and the check runs before the name is looked at, so it applies to
                     ' Range and Host too.
-                    If InStr(EncodedCharacterSet, Mid(KeyValuePairEnumerator.Value, CurrentByteNumber, 1)) = 0 Then
+                    If InStr(ValidCharacters, Mid(ExtraRequestHeader.Value, ValueIndex, 1)) = 0 Then
                         InternalErrorNumber = 1001
-                        InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Key=" & KeyValuePairEnumerator.Key & "   Value=" & KeyValuePairEnumerator.Value & "   Invalid Character=" & Mid(KeyValuePairEnumerator.Value, CurrentByteNumber, 1))
+                        InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Key=" & ExtraRequestHeader.Key & "   Value=" & ExtraRequestHeader.Value & "   Invalid Character=" & Mid(ExtraRequestHeader.Value, ValueIndex, 1))
                         DownloadFileFunction = False
                         GoTo DownloadFileFunctionCloseAndExit
                     End If
@@ -396,34 +396,34 @@ Public Class Download
                 ' If-Modified-Since and Range are restricted headers that HttpWebRequest accepts
                 ' only through its properties or AddRange, so they are routed there. Any other
                 ' restricted name falls to the indexer below, throws, and is reported as 1002.
-                LCaseExtraRequestHeader = LCase(KeyValuePairEnumerator.Key)
+                LCaseExtraRequestHeader = LCase(ExtraRequestHeader.Key)
                 If LCaseExtraRequestHeader = "content-type" Then
-                    MyRequest.ContentType = KeyValuePairEnumerator.Value
+                    MyRequest.ContentType = ExtraRequestHeader.Value
                 ElseIf LCaseExtraRequestHeader = "user-agent" Then
-                    MyRequest.UserAgent = KeyValuePairEnumerator.Value
+                    MyRequest.UserAgent = ExtraRequestHeader.Value
                 ElseIf LCaseExtraRequestHeader = "referer" Then
-                    MyRequest.Referer = KeyValuePairEnumerator.Value
+                    MyRequest.Referer = ExtraRequestHeader.Value
                 ElseIf LCaseExtraRequestHeader = "accept" Then
-                    MyRequest.Accept = KeyValuePairEnumerator.Value
+                    MyRequest.Accept = ExtraRequestHeader.Value
                 ElseIf LCaseExtraRequestHeader = "if-modified-since" Then
                     ' CDate parses the value using the current culture's date rules.
-                    MyRequest.IfModifiedSince = CDate(KeyValuePairEnumerator.Value)
+                    MyRequest.IfModifiedSince = CDate(ExtraRequestHeader.Value)
                 ElseIf LCaseExtraRequestHeader = "host" Then
                     'Do nothing if host is set.  Let the framework handle the header for us.
                 ElseIf LCaseExtraRequestHeader = "range" Then
                     'There can be 1 or more integers in the range.
                     'bytes=10-200
                     'bytes=0-0,251-260,262-270
-                    RangeStartTemp = LCase(KeyValuePairEnumerator.Value)
+                    RangeStartTemp = LCase(ExtraRequestHeader.Value)
 
                     ' The value must begin with "bytes=" and contain a dash, and is checked after
                     ' lowercasing. "Bytes=0-9" passes, while "items=0-9" or "bytes=5" fail with
                     ' 1111.
                     If InStr(RangeStartTemp, "bytes=") <> 1 Or InStr(RangeStartTemp, "-") = 0 Then
                         'There was no range.   Log and return an error.
-                        InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   The range value is not valid.      Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value & vbCrLf
+                        InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   The range value is not valid.      Header Name=" & ExtraRequestHeader.Key & "   Header Value=" & ExtraRequestHeader.Value & vbCrLf
                         InternalErrorNumber = 1111
-                        InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value)
+                        InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Header Name=" & ExtraRequestHeader.Key & "   Header Value=" & ExtraRequestHeader.Value)
                         DownloadFileFunction = False
                         GoTo DownloadFileFunctionCloseAndExit
                     End If
@@ -442,9 +442,9 @@ Public Class Download
 
                         If RangeEndTemp = "" Then
                             If Not IsNumeric(RangeStartTemp) Or UBound(RangeElementTemp) = 0 Then
-                                InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   The range value is not valid.      Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value & vbCrLf
+                                InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   The range value is not valid.      Header Name=" & ExtraRequestHeader.Key & "   Header Value=" & ExtraRequestHeader.Value & vbCrLf
                                 InternalErrorNumber = 1111
-                                InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value)
+                                InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Header Name=" & ExtraRequestHeader.Key & "   Header Value=" & ExtraRequestHeader.Value)
                                 DownloadFileFunction = False
                                 GoTo DownloadFileFunctionCloseAndExit
                             End If
@@ -454,10 +454,10 @@ Public Class Download
                             ' the Headers indexer rejects, so the whole original header value, not
                             ' just this element, is added through the non-public
                             ' WebHeaderCollection.AddWithoutValidate.
-                            If TempStart > 2147483647 Then
+                            If TempStart > Integer.MaxValue Then
                                 'Create a long range header
                                 ThisMethod = GetType(Net.WebHeaderCollection).GetMethod("AddWithoutValidate", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                                ThisParams = New Object() {KeyValuePairEnumerator.Key, KeyValuePairEnumerator.Value}
+                                ThisParams = New Object() {ExtraRequestHeader.Key, ExtraRequestHeader.Value}
                                 ThisMethod.Invoke(MyRequest.Headers, ThisParams)
                             Else
                                 ' AddRange with one positive value requests from that offset to
@@ -466,9 +466,9 @@ Public Class Download
                             End If
                         Else
                             If (Not IsNumeric(RangeStartTemp)) Or (Not IsNumeric(RangeEndTemp)) Then
-                                InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   The range value is not valid.      Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value & vbCrLf
+                                InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   The range value is not valid.      Header Name=" & ExtraRequestHeader.Key & "   Header Value=" & ExtraRequestHeader.Value & vbCrLf
                                 InternalErrorNumber = 1111
-                                InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value)
+                                InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Header Name=" & ExtraRequestHeader.Key & "   Header Value=" & ExtraRequestHeader.Value)
                                 DownloadFileFunction = False
                                 GoTo DownloadFileFunctionCloseAndExit
                             End If
@@ -476,10 +476,10 @@ Public Class Download
                             TempEnd = CLng(RangeEndTemp)
                             ' If either bound is above 2147483647, the whole original header value
                             ' is added the same way as in the single-value case.
-                            If TempStart > 2147483647 Or TempEnd > 2147483647 Then
+                            If TempStart > Integer.MaxValue Or TempEnd > Integer.MaxValue Then
                                 'Create a long range header
                                 ThisMethod = GetType(Net.WebHeaderCollection).GetMethod("AddWithoutValidate", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                                ThisParams = New Object() {KeyValuePairEnumerator.Key, KeyValuePairEnumerator.Value}
+                                ThisParams = New Object() {ExtraRequestHeader.Key, ExtraRequestHeader.Value}
                                 ThisMethod.Invoke(MyRequest.Headers, ThisParams)
                             Else
                                 ' Each AddRange call appends "from-to" to the same Range header,
@@ -494,11 +494,11 @@ Public Class Download
                     'Add the extra request headers scanning for invalid characters.
                     Try
                         ' The indexer replaces any value already set under the same name.
-                        MyRequest.Headers(KeyValuePairEnumerator.Key) = KeyValuePairEnumerator.Value
+                        MyRequest.Headers(ExtraRequestHeader.Key) = ExtraRequestHeader.Value
                     Catch ExceptionTemp As Exception
-                        InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Error adding request header   RequestHeader=" & KeyValuePairEnumerator.Key & ":" & KeyValuePairEnumerator.Value & "   Message=" & ExceptionTemp.Message & vbCrLf
+                        InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Error adding request header   RequestHeader=" & ExtraRequestHeader.Key & ":" & ExtraRequestHeader.Value & "   Message=" & ExceptionTemp.Message & vbCrLf
                         InternalErrorNumber = 1002
-                        InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ExceptionTemp.Message & "   Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value)
+                        InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ExceptionTemp.Message & "   Header Name=" & ExtraRequestHeader.Key & "   Header Value=" & ExtraRequestHeader.Value)
                         DownloadFileFunction = False
                         GoTo DownloadFileFunctionCloseAndExit
                     End Try
@@ -527,9 +527,9 @@ Public Class Download
         ' RequestHeaders and the log show those values. InternalRequestHeaders is new for each
         ' call and header names in the collection are unique, so Add does not meet a duplicate
         ' key.
-        For Each HeaderEnumerator In MyRequest.Headers
-            InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   RequestHeader=" & HeaderEnumerator & ":" & MyRequest.Headers.Item(HeaderEnumerator) & vbCrLf
-            InternalRequestHeaders.Add(HeaderEnumerator, MyRequest.Headers.Item(HeaderEnumerator))
+        For Each HeaderKey In MyRequest.Headers
+            InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   RequestHeader=" & HeaderKey & ":" & MyRequest.Headers.Item(HeaderKey) & vbCrLf
+            InternalRequestHeaders.Add(HeaderKey, MyRequest.Headers.Item(HeaderKey))
         Next
 
         Try
@@ -553,9 +553,9 @@ Public Class Download
 
                 InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseStatusCode=" & WebExceptionResponse.StatusCode & vbCrLf
                 InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseStatusDescription=" & WebExceptionResponse.StatusDescription & vbCrLf
-                For Each ResponseHeaderEnumerator In WebExceptionResponse.Headers
-                    InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseHeader=" & ResponseHeaderEnumerator & ":" & WebExceptionResponse.Headers.Item(ResponseHeaderEnumerator) & vbCrLf
-                    InternalResponseHeaders.Add(ResponseHeaderEnumerator, WebExceptionResponse.Headers.Item(ResponseHeaderEnumerator))
+                For Each ResponseHeaderKey In WebExceptionResponse.Headers
+                    InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseHeader=" & ResponseHeaderKey & ":" & WebExceptionResponse.Headers.Item(ResponseHeaderKey) & vbCrLf
+                    InternalResponseHeaders.Add(ResponseHeaderKey, WebExceptionResponse.Headers.Item(ResponseHeaderKey))
                 Next
 
                 'Get the error response stream and store.
@@ -596,9 +596,9 @@ Public Class Download
         InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseStatusCode=" & Response.StatusCode & vbCrLf
         InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseStatusDescription=" & Response.StatusDescription & vbCrLf
 
-        For Each ResponseHeaderEnumerator In Response.Headers
-            InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseHeader=" & ResponseHeaderEnumerator & ":" & Response.Headers.Item(ResponseHeaderEnumerator) & vbCrLf
-            InternalResponseHeaders.Add(ResponseHeaderEnumerator, Response.Headers.Item(ResponseHeaderEnumerator))
+        For Each ResponseHeaderKey In Response.Headers
+            InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseHeader=" & ResponseHeaderKey & ":" & Response.Headers.Item(ResponseHeaderKey) & vbCrLf
+            InternalResponseHeaders.Add(ResponseHeaderKey, Response.Headers.Item(ResponseHeaderKey))
         Next
 
         ' ContentLength is -1 when there is no Content-Length header, and BytesTotal reports that
@@ -755,12 +755,12 @@ Public Class Download
                 For i = 0 To ArrayListTicks.Count - 1
                     FirstTicks = CLng(ArrayListTicks(i))
                     FirstBytes = CLng(ArrayListBytes(i))
-                    TimeSpan1 = New TimeSpan(Now.Ticks - ArrayListTicks(i))
+                    ElapsedTime = New TimeSpan(Now.Ticks - ArrayListTicks(i))
                     ' History entries are in time order. The first entry younger than 60 seconds
                     ' marks the window start: everything before it is removed, and FirstTicks and
                     ' FirstBytes keep that entry's values. The entry just added is normally inside
                     ' the window.
-                    If TimeSpan1.TotalSeconds < 60 Then
+                    If ElapsedTime.TotalSeconds < 60 Then
                         For j = 0 To i - 1
                             ArrayListTicks.RemoveAt(0)
                             ArrayListBytes.RemoveAt(0)
@@ -775,7 +775,7 @@ Public Class Download
                 ' Elapsed time runs from the window start to now, and NumberOfBytes is what
                 ' arrived in that span. Their ratio in KB per second is compared with
                 ' LimitKBpsSpeed.
-                TimeSpan1 = New TimeSpan(LastTicks - FirstTicks)
+                ElapsedTime = New TimeSpan(LastTicks - FirstTicks)
                 NumberOfBytes = LastBytes - FirstBytes
 
                 'Is the actual speed too fast?   The actual speed is the number of bytes / the elapsed time.
@@ -785,7 +785,7 @@ Public Class Download
                 'number of bytes > desired KBps * 1024 Bps / KB * elapsed time
                 'number of bytes > desired KBps * 1024 Bps / KB * elapsed time
                 'number of bytes > desired KBps * elapsed time / 10000000 Ticks
-                If CSng(NumberOfBytes / 1024.0 / TimeSpan1.TotalSeconds) > InternalLimitKBpsSpeed Then
+                If CSng(NumberOfBytes / 1024.0 / ElapsedTime.TotalSeconds) > InternalLimitKBpsSpeed Then
                     'The speed being used to transfer the file is too fast.  Slow down and allow other processes to run.
                     DesiredBytes = NumberOfBytes + InternalBufferLength
                     ' Worked example with a 100 KBps limit and the default 16384-byte buffer. If
@@ -797,7 +797,7 @@ Public Class Download
                     DesiredTime = DesiredBytes / 1024.0 / InternalLimitKBpsSpeed 'Desired time in seconds
                     ' The target is measured from the start of the 60-second window, not from now.
                     ' Seconds are converted at 10000000 ticks per second.
-                    DesiredTimeTicks = CLng(DesiredTime * 10000000 + FirstTicks)
+                    DesiredTimeTicks = CLng(DesiredTime * TimeSpan.TicksPerSecond + FirstTicks)
 
                     Do While Now.Ticks < DesiredTimeTicks
                         ' Abort clears KeepGoing, so a throttling wait ends within about 50 ms
@@ -830,7 +830,7 @@ DownloadFileFunctionCloseAndExit:
         ' With MyRequest cleared, Abort does nothing until the next operation starts.
         MyRequest = Nothing
         InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ErrorNumber=" & InternalErrorNumber & "   ErrorDescription=" & InternalErrorDescription & vbCrLf
-        InternalState = 0
+        InternalState = DownloadState.Idle
         InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Raising StateChangedEvent   State=" & InternalState & vbCrLf
         RaiseEvent StateChangedEvent()
 
@@ -847,7 +847,7 @@ DownloadFileFunctionCloseAndExit:
                     ByRef ResponseStream As IO.Stream) As Boolean
         'This function returns the response data as a stream.
 
-        If InternalState <> 0 Then Throw New Exception(System.Reflection.MethodBase.GetCurrentMethod.ReflectedType.Name() & "." & System.Reflection.MethodBase.GetCurrentMethod.Name & "   " & "An operation is in progress.  Abort the current operation or create a new instance of the class.  State=" & State)
+        If InternalState <> DownloadState.Idle Then Throw New Exception(System.Reflection.MethodBase.GetCurrentMethod.ReflectedType.Name() & "." & System.Reflection.MethodBase.GetCurrentMethod.Name & "   " & "An operation is in progress.  Abort the current operation or create a new instance of the class.  State=" & State)
 
         KeepGoing = True
         InternalBytesTransfered = 0
@@ -882,13 +882,13 @@ DownloadFileFunctionCloseAndExit:
                     ByRef ResponseStream As IO.Stream) As Boolean
         'This function returns the response data as a stream.
 
-        Dim EncodedCharacterSet As String
-        Dim CurrentByteNumber As Integer
-        Dim HeaderEnumerator As Object
-        Dim ResponseHeaderEnumerator As Object
+        Dim ValidCharacters As String
+        Dim ValueIndex As Integer
+        Dim HeaderKey As Object
+        Dim ResponseHeaderKey As Object
         Dim ErrorResponseStream As IO.Stream
         Dim StreamData As String
-        Dim KeyValuePairEnumerator As Generic.KeyValuePair(Of String, String)
+        Dim ExtraRequestHeader As Generic.KeyValuePair(Of String, String)
         Dim RangeArray As String()
         Dim RangeElementTemp As String()
         Dim i As Integer
@@ -904,7 +904,7 @@ DownloadFileFunctionCloseAndExit:
         Dim ProxyCalculatedAddress As Uri
 
         DownloadFileToStreamFunction = True
-        InternalState = 1
+        InternalState = DownloadState.InProgress
 
         InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Raising StateChangedEvent   State=" & InternalState & vbCrLf
         RaiseEvent StateChangedEvent()
@@ -931,44 +931,44 @@ DownloadFileFunctionCloseAndExit:
         MyRequest.Credentials = Net.CredentialCache.DefaultCredentials
 
         If ExtraRequestHeaders IsNot Nothing Then
-            EncodedCharacterSet = " !""#$%&'()*+,-./0123456789:;<=>?@ABCDEFGHIJKLMNOPQRSTUVWXYZ[\]^_`abcdefghijklmnopqrstuvwxyz{|}~"
+            ValidCharacters = " !""#$%&'()*+,-./0123456789:;<=>?@ABCDEFGHIJKLMNOPQRSTUVWXYZ[\]^_`abcdefghijklmnopqrstuvwxyz{|}~"
 
-            For Each KeyValuePairEnumerator In ExtraRequestHeaders
+            For Each ExtraRequestHeader In ExtraRequestHeaders
                 'Each line in the extra request headers is a keyvaluepair of one header.
                 'Scan the value of each header for invalid characters.
-                For CurrentByteNumber = 1 To Len(KeyValuePairEnumerator.Value)
-                    If InStr(EncodedCharacterSet, Mid(KeyValuePairEnumerator.Value, CurrentByteNumber, 1)) = 0 Then
+                For ValueIndex = 1 To Len(ExtraRequestHeader.Value)
+                    If InStr(ValidCharacters, Mid(ExtraRequestHeader.Value, ValueIndex, 1)) = 0 Then
                         InternalErrorNumber = 1001
-                        InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Key=" & KeyValuePairEnumerator.Key & "   Value=" & KeyValuePairEnumerator.Value & "   Invalid Character=" & Mid(KeyValuePairEnumerator.Value, CurrentByteNumber, 1))
+                        InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Key=" & ExtraRequestHeader.Key & "   Value=" & ExtraRequestHeader.Value & "   Invalid Character=" & Mid(ExtraRequestHeader.Value, ValueIndex, 1))
                         DownloadFileToStreamFunction = False
                         GoTo DownloadFileToStreamFunctionCloseAndExit
                     End If
                 Next
 
-                LCaseExtraRequestHeader = LCase(KeyValuePairEnumerator.Key)
+                LCaseExtraRequestHeader = LCase(ExtraRequestHeader.Key)
                 If LCaseExtraRequestHeader = "content-type" Then
-                    MyRequest.ContentType = KeyValuePairEnumerator.Value
+                    MyRequest.ContentType = ExtraRequestHeader.Value
                 ElseIf LCaseExtraRequestHeader = "user-agent" Then
-                    MyRequest.UserAgent = KeyValuePairEnumerator.Value
+                    MyRequest.UserAgent = ExtraRequestHeader.Value
                 ElseIf LCaseExtraRequestHeader = "referer" Then
-                    MyRequest.Referer = KeyValuePairEnumerator.Value
+                    MyRequest.Referer = ExtraRequestHeader.Value
                 ElseIf LCaseExtraRequestHeader = "accept" Then
-                    MyRequest.Accept = KeyValuePairEnumerator.Value
+                    MyRequest.Accept = ExtraRequestHeader.Value
                 ElseIf LCaseExtraRequestHeader = "if-modified-since" Then
-                    MyRequest.IfModifiedSince = CDate(KeyValuePairEnumerator.Value)
+                    MyRequest.IfModifiedSince = CDate(ExtraRequestHeader.Value)
                 ElseIf LCaseExtraRequestHeader = "host" Then
                     'Do nothing if host is set.  Let the framework handle the header for us.
                 ElseIf LCaseExtraRequestHeader = "range" Then
                     'There can be 1 or more integers in the range.
                     'bytes=10-200
                     'bytes=0-0,251-260,262-270
-                    RangeStartTemp = LCase(KeyValuePairEnumerator.Value)
+                    RangeStartTemp = LCase(ExtraRequestHeader.Value)
 
                     If InStr(RangeStartTemp, "bytes=") <> 1 Or InStr(RangeStartTemp, "-") = 0 Then
                         'There was no range.   Log and return an error.
-                        InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   The range value is not valid.      Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value & vbCrLf
+                        InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   The range value is not valid.      Header Name=" & ExtraRequestHeader.Key & "   Header Value=" & ExtraRequestHeader.Value & vbCrLf
                         InternalErrorNumber = 1111
-                        InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value)
+                        InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Header Name=" & ExtraRequestHeader.Key & "   Header Value=" & ExtraRequestHeader.Value)
                         DownloadFileToStreamFunction = False
                         GoTo DownloadFileToStreamFunctionCloseAndExit
                     End If
@@ -983,35 +983,35 @@ DownloadFileFunctionCloseAndExit:
 
                         If RangeEndTemp = "" Then
                             If Not IsNumeric(RangeStartTemp) Or UBound(RangeElementTemp) = 0 Then
-                                InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   The range value is not valid.      Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value & vbCrLf
+                                InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   The range value is not valid.      Header Name=" & ExtraRequestHeader.Key & "   Header Value=" & ExtraRequestHeader.Value & vbCrLf
                                 InternalErrorNumber = 1111
-                                InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value)
+                                InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Header Name=" & ExtraRequestHeader.Key & "   Header Value=" & ExtraRequestHeader.Value)
                                 DownloadFileToStreamFunction = False
                                 GoTo DownloadFileToStreamFunctionCloseAndExit
                             End If
                             TempStart = CLng(RangeStartTemp)
-                            If TempStart > 2147483647 Then
+                            If TempStart > Integer.MaxValue Then
                                 'Create a long range header
                                 ThisMethod = GetType(Net.WebHeaderCollection).GetMethod("AddWithoutValidate", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                                ThisParams = New Object() {KeyValuePairEnumerator.Key, KeyValuePairEnumerator.Value}
+                                ThisParams = New Object() {ExtraRequestHeader.Key, ExtraRequestHeader.Value}
                                 ThisMethod.Invoke(MyRequest.Headers, ThisParams)
                             Else
                                 MyRequest.AddRange(CInt(TempStart))
                             End If
                         Else
                             If (Not IsNumeric(RangeStartTemp)) Or (Not IsNumeric(RangeEndTemp)) Then
-                                InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   The range value is not valid.      Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value & vbCrLf
+                                InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   The range value is not valid.      Header Name=" & ExtraRequestHeader.Key & "   Header Value=" & ExtraRequestHeader.Value & vbCrLf
                                 InternalErrorNumber = 1111
-                                InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value)
+                                InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Header Name=" & ExtraRequestHeader.Key & "   Header Value=" & ExtraRequestHeader.Value)
                                 DownloadFileToStreamFunction = False
                                 GoTo DownloadFileToStreamFunctionCloseAndExit
                             End If
                             TempStart = CLng(RangeStartTemp)
                             TempEnd = CLng(RangeEndTemp)
-                            If TempStart > 2147483647 Or TempEnd > 2147483647 Then
+                            If TempStart > Integer.MaxValue Or TempEnd > Integer.MaxValue Then
                                 'Create a long range header
                                 ThisMethod = GetType(Net.WebHeaderCollection).GetMethod("AddWithoutValidate", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                                ThisParams = New Object() {KeyValuePairEnumerator.Key, KeyValuePairEnumerator.Value}
+                                ThisParams = New Object() {ExtraRequestHeader.Key, ExtraRequestHeader.Value}
                                 ThisMethod.Invoke(MyRequest.Headers, ThisParams)
                             Else
                                 MyRequest.AddRange(CInt(TempStart), CInt(TempEnd))
@@ -1022,11 +1022,11 @@ DownloadFileFunctionCloseAndExit:
                 Else
                     'Add the extra request headers scanning for invalid characters.
                     Try
-                        MyRequest.Headers(KeyValuePairEnumerator.Key) = KeyValuePairEnumerator.Value
+                        MyRequest.Headers(ExtraRequestHeader.Key) = ExtraRequestHeader.Value
                     Catch ExceptionTemp As Exception
-                        InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Error adding request header   RequestHeader=" & KeyValuePairEnumerator.Key & ":" & KeyValuePairEnumerator.Value & "   Message=" & ExceptionTemp.Message & vbCrLf
+                        InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Error adding request header   RequestHeader=" & ExtraRequestHeader.Key & ":" & ExtraRequestHeader.Value & "   Message=" & ExceptionTemp.Message & vbCrLf
                         InternalErrorNumber = 1002
-                        InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ExceptionTemp.Message & "   Header Name=" & KeyValuePairEnumerator.Key & "   Header Value=" & KeyValuePairEnumerator.Value)
+                        InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ExceptionTemp.Message & "   Header Name=" & ExtraRequestHeader.Key & "   Header Value=" & ExtraRequestHeader.Value)
                         DownloadFileToStreamFunction = False
                         GoTo DownloadFileToStreamFunctionCloseAndExit
                     End Try
@@ -1049,9 +1049,9 @@ DownloadFileFunctionCloseAndExit:
             End If
         End If
 
-        For Each HeaderEnumerator In MyRequest.Headers
-            InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   RequestHeader=" & HeaderEnumerator & ":" & MyRequest.Headers.Item(HeaderEnumerator) & vbCrLf
-            InternalRequestHeaders.Add(HeaderEnumerator, MyRequest.Headers.Item(HeaderEnumerator))
+        For Each HeaderKey In MyRequest.Headers
+            InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   RequestHeader=" & HeaderKey & ":" & MyRequest.Headers.Item(HeaderKey) & vbCrLf
+            InternalRequestHeaders.Add(HeaderKey, MyRequest.Headers.Item(HeaderKey))
         Next
 
         Try
@@ -1072,9 +1072,9 @@ DownloadFileFunctionCloseAndExit:
 
                 InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseStatusCode=" & WebExceptionResponse.StatusCode & vbCrLf
                 InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseStatusDescription=" & WebExceptionResponse.StatusDescription & vbCrLf
-                For Each ResponseHeaderEnumerator In WebExceptionResponse.Headers
-                    InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseHeader=" & ResponseHeaderEnumerator & ":" & WebExceptionResponse.Headers.Item(ResponseHeaderEnumerator) & vbCrLf
-                    InternalResponseHeaders.Add(ResponseHeaderEnumerator, WebExceptionResponse.Headers.Item(ResponseHeaderEnumerator))
+                For Each ResponseHeaderKey In WebExceptionResponse.Headers
+                    InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseHeader=" & ResponseHeaderKey & ":" & WebExceptionResponse.Headers.Item(ResponseHeaderKey) & vbCrLf
+                    InternalResponseHeaders.Add(ResponseHeaderKey, WebExceptionResponse.Headers.Item(ResponseHeaderKey))
                 Next
 
                 'Get the error response stream and store.
@@ -1110,9 +1110,9 @@ DownloadFileFunctionCloseAndExit:
         InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseStatusCode=" & Response.StatusCode & vbCrLf
         InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseStatusDescription=" & Response.StatusDescription & vbCrLf
 
-        For Each ResponseHeaderEnumerator In Response.Headers
-            InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseHeader=" & ResponseHeaderEnumerator & ":" & Response.Headers.Item(ResponseHeaderEnumerator) & vbCrLf
-            InternalResponseHeaders.Add(ResponseHeaderEnumerator, Response.Headers.Item(ResponseHeaderEnumerator))
+        For Each ResponseHeaderKey In Response.Headers
+            InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ResponseHeader=" & ResponseHeaderKey & ":" & Response.Headers.Item(ResponseHeaderKey) & vbCrLf
+            InternalResponseHeaders.Add(ResponseHeaderKey, Response.Headers.Item(ResponseHeaderKey))
         Next
 
         InternalBytesTotal = Response.ContentLength
@@ -1126,7 +1126,7 @@ DownloadFileToStreamFunctionCloseAndExit:
         InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   ErrorNumber=" & InternalErrorNumber & "   ErrorDescription=" & InternalErrorDescription & vbCrLf
         ' State returns to 0 while the caller may still be reading the stream. Abort cannot reach
         ' that transfer, and a new operation may start on this instance.
-        InternalState = 0
+        InternalState = DownloadState.Idle
         InternalLogData = InternalLogData & Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Raising StateChangedEvent   State=" & InternalState & vbCrLf
         RaiseEvent StateChangedEvent()
     End Function
@@ -1151,8 +1151,7 @@ DownloadFileToStreamFunctionCloseAndExit:
     ''' </summary>
     Function GetS3AuthorizationValue(RequestURL As String, RequestMethod As String, ExtraRequestHeaders As Generic.Dictionary(Of String, String), AWSAccessKeyId As String, AWSSecretAccessKey As String) As String
         'This function can be called by an external program that needs to know how to sign a request.
-        Dim StringThatWasSigned As String = ""
-        GetS3AuthorizationValue = GetS3AuthorizationValueShared(RequestURL, RequestMethod, ExtraRequestHeaders, AWSAccessKeyId, AWSSecretAccessKey, StringThatWasSigned)
+        GetS3AuthorizationValue = GetS3AuthorizationValueShared(RequestURL, RequestMethod, ExtraRequestHeaders, AWSAccessKeyId, AWSSecretAccessKey, "")
     End Function
 
     Function GetS3AuthorizationValue(RequestURL As String, RequestMethod As String, ExtraRequestHeaders As Generic.Dictionary(Of String, String), AWSAccessKeyId As String, AWSSecretAccessKey As String, ByRef StringThatWasSigned As String) As String
@@ -1167,8 +1166,7 @@ DownloadFileToStreamFunctionCloseAndExit:
     ''' </summary>
     Function GetS3AuthorizationValueByParts(BucketName As String, KeyName As String, QueryString As String, RequestMethod As String, ExtraRequestHeaders As Generic.Dictionary(Of String, String), AWSAccessKeyId As String, AWSSecretAccessKey As String) As String
         'This function can be called by an external program that needs to know how to sign a request.
-        Dim StringThatWasSigned As String = ""
-        GetS3AuthorizationValueByParts = GetS3AuthorizationValueByPartsShared(BucketName, KeyName, QueryString, RequestMethod, ExtraRequestHeaders, AWSAccessKeyId, AWSSecretAccessKey, StringThatWasSigned)
+        GetS3AuthorizationValueByParts = GetS3AuthorizationValueByPartsShared(BucketName, KeyName, QueryString, RequestMethod, ExtraRequestHeaders, AWSAccessKeyId, AWSSecretAccessKey, "")
     End Function
     Function GetS3AuthorizationValueByParts(BucketName As String, KeyName As String, QueryString As String, RequestMethod As String, ExtraRequestHeaders As Generic.Dictionary(Of String, String), AWSAccessKeyId As String, AWSSecretAccessKey As String, ByRef StringThatWasSigned As String) As String
         'This function can be called by an external program that needs to know how to sign a request.
@@ -1188,9 +1186,7 @@ DownloadFileToStreamFunctionCloseAndExit:
     Function GetAWSSignatureVersion4Value(RequestHeaders As Generic.Dictionary(Of String, String), ServiceURL As String, ServiceName As String, Region As String, RequestMethod As String, PostDataHash As String, AWSAccessKeyId As String,
                                           AWSSecretAccessKey As String) As String
         'This function can be called by an external program that needs to know how to sign a request.
-        Dim CanonicalString As String = ""
-        Dim StringToSign As String = ""
-        GetAWSSignatureVersion4Value = GetAWSSignatureVersion4ValueShared(RequestHeaders, ServiceURL, ServiceName, Region, RequestMethod, PostDataHash, AWSAccessKeyId, AWSSecretAccessKey, CanonicalString, StringToSign)
+        GetAWSSignatureVersion4Value = GetAWSSignatureVersion4ValueShared(RequestHeaders, ServiceURL, ServiceName, Region, RequestMethod, PostDataHash, AWSAccessKeyId, AWSSecretAccessKey, "", "")
     End Function
 
     Function GetAWSSignatureVersion4Value(RequestHeaders As Generic.Dictionary(Of String, String), ServiceURL As String, ServiceName As String, Region As String, RequestMethod As String, PostDataHash As String, AWSAccessKeyId As String,
