@@ -844,12 +844,12 @@ Public Class CalculateHash
             InternalErrorNumber = 1007
             InternalErrorDescription = SharedModule.GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ex.Message)
             ' The file was never opened, so the jump skips the close. Response is still "".
-            GoTo Label01
+            GoTo Finish
         End Try
 
         InternalBytesTotal = objFile.Length
         InternalLogData = InternalLogData & Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   BytesTotal=" & CStr(InternalBytesTotal) & vbCrLf
-        ' An empty file is handled here because it yields no part hashes, and computeTreehHash
+        ' An empty file is handled here because it yields no part hashes, and computeTreeHash
         ' reads partHashsums(0). The tree hash of zero bytes is taken as the SHA-256 of empty
         ' input.
         If InternalBytesTotal = 0 Then
@@ -886,7 +886,7 @@ Public Class CalculateHash
         ' clean up the file I/O
         objFile.Close()
 
-Label01:
+Finish:
         InternalState = 0
         InternalLogData = InternalLogData & Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   Raising StateChangedEvent" & "   State=" & CStr(InternalState) & vbCrLf
         RaiseEvent StateChangedEvent()
@@ -947,7 +947,7 @@ Label01:
                 InternalLogData = InternalLogData & Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   Error opening the file" & "   Message=" & ex.Message & vbCrLf
                 InternalErrorNumber = 1007
                 InternalErrorDescription = SharedModule.GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ex.Message)
-                GoTo Label01
+                GoTo Finish
             End Try
 
             InternalBytesTotal = objFile.Length
@@ -988,7 +988,7 @@ Label01:
 
         End If
 
-Label01:
+Finish:
         InternalState = 0
         InternalLogData = InternalLogData & Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   Raising StateChangedEvent" & "   State=" & CStr(InternalState) & vbCrLf
         RaiseEvent StateChangedEvent()
@@ -1005,12 +1005,12 @@ Label01:
     Private Function CalculateTreeHash(ByVal stream As Stream, ByVal ByteRangeStart As Long, ByVal ByteRangeEnd As Long) As String
 
         ' computePartHashs returns Nothing when aborted. KeepGoing is checked before
-        ' computeTreehHash so Nothing is never passed on.
+        ' computeTreeHash so Nothing is never passed on.
         Dim partHashsums As List(Of Byte()) = computePartHashs(stream, ByteRangeStart, ByteRangeEnd)
         If Not Me.KeepGoing Then Return ""
         ' BitConverter.ToString gives uppercase bytes separated by dashes, as in "AB-CD". Removing
         ' the dashes and lowering the case matches the x2 hex used by the other methods.
-        Return BitConverter.ToString(computeTreehHash(partHashsums)).Replace("-", "").ToLower()
+        Return BitConverter.ToString(computeTreeHash(partHashsums)).Replace("-", "").ToLower()
 
     End Function
 
@@ -1019,7 +1019,7 @@ Label01:
 
         ' The position is saved so the caller's stream is put back where it was after a completed
         ' pass. The abort return below skips the restore.
-        Dim ASaveThePosition As Long = stream.Position
+        Dim SavedPosition As Long = stream.Position
         If ByteRangeStart > -1 Then
             stream.Seek(ByteRangeStart, SeekOrigin.Begin)
         End If
@@ -1043,8 +1043,8 @@ Label01:
             Dim pstream As New PartStreamWrapper(stream, If(ByteRangeEnd > -1, Math.Min(MB, ByteRangeEnd - stream.Position + 1), MB))
 
             ' compute the hash of the part
-            Dim Hashx() As Byte = sha256.ComputeHash(pstream)
-            partHashsums.Add(Hashx)
+            Dim PartHash() As Byte = sha256.ComputeHash(pstream)
+            partHashsums.Add(PartHash)
 
             ' BytesProcessed is the absolute stream position. In range mode it includes the bytes
             ' before ByteRangeStart, and it is measured against BytesTotal, which is the whole
@@ -1055,14 +1055,14 @@ Label01:
         End While
 
         ' go to original position
-        stream.Seek(ASaveThePosition, SeekOrigin.Begin)
+        stream.Seek(SavedPosition, SeekOrigin.Begin)
 
         Return partHashsums
 
     End Function
 
     ' Helper function for computing intermediate hashes.
-    Private Function computeTreehHash(ByVal partHashsums As List(Of Byte())) As Byte()
+    Private Function computeTreeHash(ByVal partHashsums As List(Of Byte())) As Byte()
 
         Dim sha256 As System.Security.Cryptography.SHA256 = System.Security.Cryptography.SHA256.Create()
         ' Adjacent hashes are combined pairwise, level by level, until one is left. An odd last
@@ -1079,7 +1079,6 @@ Label01:
                 Dim concat(firstPartHashsum.Length + secondPartHashsum.Length - 1) As Byte
                 Array.Copy(firstPartHashsum, 0, concat, 0, firstPartHashsum.Length)
                 Array.Copy(secondPartHashsum, 0, concat, firstPartHashsum.Length, secondPartHashsum.Length)
-                sha256.ComputeHash(concat)
                 newPartHashsums.Add(sha256.ComputeHash(concat))
             Next
 
@@ -1166,7 +1165,7 @@ Label01:
         Dim RangeBegin As Long
         Dim RangeEnd As Long
         ' This counts parts from 1 and, after the loop, holds the part count used in the suffix.
-        Dim PartBegin As Integer
+        Dim PartNumber As Integer
         ' Get the file length. A file that can't be read gives 1007, no part and an empty result.
         Try
             FileSize = MyFileSystemCaller.FileInfoLength(LocalFileName)
@@ -1177,7 +1176,7 @@ Label01:
         End Try
         RangeBegin = 0
         RangeEnd = -1
-        PartBegin = 0
+        PartNumber = 0
 
         ' Get the MD5 of each part
         Dim MyMD5 As MD5CryptoServiceProvider
@@ -1189,12 +1188,12 @@ Label01:
         ' MultipartPartSizeBytes must be positive: with 0, RangeEnd stays -1 and the condition
         ' never turns false.
         While RangeEnd < FileSize - 1
-            PartBegin = PartBegin + 1
+            PartNumber = PartNumber + 1
             ' Part n covers bytes size*(n-1) through size*n-1, inclusive. For a 12582912-byte file
             ' with 5242880-byte parts, the parts are 0-5242879, 5242880-10485759 and
             ' 10485760-12582911, the last clipped below.
-            RangeBegin = MultipartPartSizeBytes * PartBegin - MultipartPartSizeBytes
-            RangeEnd = MultipartPartSizeBytes * PartBegin - 1
+            RangeBegin = MultipartPartSizeBytes * PartNumber - MultipartPartSizeBytes
+            RangeEnd = MultipartPartSizeBytes * PartNumber - 1
             If RangeEnd >= FileSize Then
                 RangeEnd = FileSize - 1
             End If
@@ -1231,7 +1230,7 @@ Label01:
         Response = sBuilder.ToString()
 
         ' The suffix is the number of parts read, for example "-3" for the file above.
-        Response = Response & "-" & PartBegin.ToString()
+        Response = Response & "-" & PartNumber.ToString()
         ' A part that failed or was aborted leaves ErrorNumber set, and the result is empty.
         If InternalErrorNumber <> 0 Then Response = ""
 
