@@ -134,12 +134,12 @@ Public Class EncryptDecrypt
 
 
         'Set the file stream for the reading and writing of the file
-        Dim FileStream As FileStream = Nothing
+        Dim SourceFileStream As FileStream = Nothing
         Dim DestinationFileStream As FileStream = Nothing
-        Dim CryptoStream_Renamed As System.Security.Cryptography.CryptoStream = Nothing
+        Dim MyCryptoStream As System.Security.Cryptography.CryptoStream = Nothing
         Try
             InternalLogData &= Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   Opening the file   SourceFileName=" & SourceFileName & vbCrLf
-            FileStream = MyFileSystemCaller.FileOpenRead(SourceFileName)
+            SourceFileStream = MyFileSystemCaller.FileOpenRead(SourceFileName)
         Catch ex As Exception
             InternalLogData &= Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   Error opening the file   Message=" & ex.Message & vbCrLf
             InternalErrorNumber = 1007
@@ -160,7 +160,7 @@ Public Class EncryptDecrypt
 
         Dim BytesBuffer() As Byte = New Byte(262143) {} ' 256 k
         Dim BytesCountTotal As Long = 0
-        Dim BytesTotal As Long = FileStream.Length
+        Dim BytesTotal As Long = SourceFileStream.Length
 
 
         Try
@@ -179,9 +179,9 @@ Public Class EncryptDecrypt
 
         'Create the crypto stream
         If ShouldEncrypt = True Then
-            CryptoStream_Renamed = New System.Security.Cryptography.CryptoStream(DestinationFileStream, MyICryptoTransform, System.Security.Cryptography.CryptoStreamMode.Write)
+            MyCryptoStream = New System.Security.Cryptography.CryptoStream(DestinationFileStream, MyICryptoTransform, System.Security.Cryptography.CryptoStreamMode.Write)
         Else
-            CryptoStream_Renamed = New System.Security.Cryptography.CryptoStream(DestinationFileStream, MySymmetricAlgorithm.CreateDecryptor, System.Security.Cryptography.CryptoStreamMode.Write)
+            MyCryptoStream = New System.Security.Cryptography.CryptoStream(DestinationFileStream, MySymmetricAlgorithm.CreateDecryptor, System.Security.Cryptography.CryptoStreamMode.Write)
         End If
 
 
@@ -200,8 +200,8 @@ Public Class EncryptDecrypt
                 InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "")
                 GoTo CleanUp
             End If
-            Dim BytesCountThisTime As Integer = FileStream.Read(BytesBuffer, 0, 262143)
-            CryptoStream_Renamed.Write(BytesBuffer, 0, BytesCountThisTime)
+            Dim BytesCountThisTime As Integer = SourceFileStream.Read(BytesBuffer, 0, 262143)
+            MyCryptoStream.Write(BytesBuffer, 0, BytesCountThisTime)
 
             BytesCountTotal += BytesCountThisTime
             InternalBytesProcessed = BytesCountTotal
@@ -217,7 +217,7 @@ Public Class EncryptDecrypt
             InternalLogData &= LogItem & vbCrLf
         Next LogItem
         'The last block is written here, so a bad key or padding is reported and not lost in the clean up
-        CryptoStream_Renamed.FlushFinalBlock()
+        MyCryptoStream.FlushFinalBlock()
         Catch ex As Exception
             InternalLogData &= Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   Error during " & If(ShouldEncrypt, "encryption", "decryption") & "   Message=" & ex.Message & vbCrLf
             InternalErrorNumber = If(ShouldEncrypt, 1151, 1161)
@@ -228,11 +228,11 @@ Public Class EncryptDecrypt
 CleanUp:
         'file stream clean up
         Try
-            CryptoStream_Renamed.Close()
+            MyCryptoStream.Close()
         Catch ex As Exception
         End Try
         Try
-            FileStream.Close()
+            SourceFileStream.Close()
         Catch ex As Exception
         End Try
         'destination stream clean up
@@ -288,14 +288,13 @@ CleanUp:
             Dim OutputMemoryStream As New System.IO.MemoryStream
             Dim MyICryptoTransform As System.Security.Cryptography.ICryptoTransform
             MyICryptoTransform = MySymmetricAlgorithm.CreateEncryptor()
-            Dim BytesBuffer() As Byte = New Byte(2048) {} ' 2 k
 
             'Create the crypto stream
-            Dim CryptoStream_Renamed As System.Security.Cryptography.CryptoStream
-            CryptoStream_Renamed = New System.Security.Cryptography.CryptoStream(OutputMemoryStream, MyICryptoTransform, System.Security.Cryptography.CryptoStreamMode.Write)
+            Dim MyCryptoStream As System.Security.Cryptography.CryptoStream
+            MyCryptoStream = New System.Security.Cryptography.CryptoStream(OutputMemoryStream, MyICryptoTransform, System.Security.Cryptography.CryptoStreamMode.Write)
 
-            CryptoStream_Renamed.Write(InputBytesBuffer, 0, InputBytesBuffer.Length)
-            CryptoStream_Renamed.FlushFinalBlock()
+            MyCryptoStream.Write(InputBytesBuffer, 0, InputBytesBuffer.Length)
+            MyCryptoStream.FlushFinalBlock()
             ReturnString = Convert.ToBase64String(OutputMemoryStream.ToArray())
 
             InternalBytesProcessed = Len(ClearString)
@@ -354,10 +353,10 @@ CleanUp:
             Dim InputCryptoStream As New System.Security.Cryptography.CryptoStream(InputMemoryStream, MySymmetricAlgorithm.CreateDecryptor, System.Security.Cryptography.CryptoStreamMode.Read)
             Dim OutputMemoryStream As New System.IO.MemoryStream
             Dim BytesBuffer() As Byte = New Byte(2048) {} ' 2 k
-            Dim BytesTotal As Integer = InputCryptoStream.Read(BytesBuffer, 0, BytesBuffer.Length)
-            Do While BytesTotal > 0
-                OutputMemoryStream.Write(BytesBuffer, 0, BytesTotal)
-                BytesTotal = InputCryptoStream.Read(BytesBuffer, 0, BytesBuffer.Length)
+            Dim BytesCountThisTime As Integer = InputCryptoStream.Read(BytesBuffer, 0, BytesBuffer.Length)
+            Do While BytesCountThisTime > 0
+                OutputMemoryStream.Write(BytesBuffer, 0, BytesCountThisTime)
+                BytesCountThisTime = InputCryptoStream.Read(BytesBuffer, 0, BytesBuffer.Length)
             Loop
             ReturnString = System.Text.Encoding.UTF8.GetString(OutputMemoryStream.ToArray)
 
