@@ -590,12 +590,12 @@ Public Class Helper
             RequestEndpoint = "s3.amazonaws.com"
         End If
         If LCase(RequestEndpoint).EndsWith(".amazonaws.com") Then
-            Dim VHB As Boolean = SharedModule.GetIsVirtualHostedBucket(BucketName)
-            If VHB Then
+            Dim IsVirtualHostedBucket As Boolean = SharedModule.GetIsVirtualHostedBucket(BucketName)
+            If IsVirtualHostedBucket Then
                 FullURLPath = FullURLPath & BucketName & "."
             End If
             FullURLPath = FullURLPath & RequestEndpoint & "/"
-            If VHB = False Then
+            If IsVirtualHostedBucket = False Then
                 FullURLPath = FullURLPath & BucketName & "/"
             End If
         Else
