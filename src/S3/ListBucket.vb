@@ -282,8 +282,6 @@ Public Class ListBucket
     Dim KeyName As String
     Dim DisplayName As String
 
-    Dim MyHelper As New S3.Helper
-
     Dim ItemObject As S3.ListBucket.BucketItemObject
 
     Dim IsTruncated As Boolean = False
