@@ -150,8 +150,7 @@ Public Class DownloadEstimate
                 InternalSecondsRemaining = CType((BytesRemaining / 1024) / InternalCurrentKBpsSpeed, Long)
             End If
 
-            Dim txt As Long = DateDiff(DateInterval.Second, TransferStartTime, Now)
-            InternalSecondsElapsed = txt
+            InternalSecondsElapsed = DateDiff(DateInterval.Second, TransferStartTime, Now)
         End If
         End SyncLock
         '====================================================
