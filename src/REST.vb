@@ -473,7 +473,7 @@ ErrorWasEncountered_MakeGetRequest:
             InternalErrorNumber = 1001
             InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Key=" & ExtraRequestHeader.Key & "   Value=" & ExtraRequestHeader.Value & "   Invalid Character=" & Mid(ExtraRequestHeader.Value, ValueIndex, 1))
             ReturnValue = False
-            GoTo ErrorWasEncountered_MakeRequest
+            GoTo ErrorWasEncountered_MakePostRequest
           End If
         Next
         Select Case LCase(ExtraRequestHeader.Key)
@@ -494,7 +494,7 @@ ErrorWasEncountered_MakeGetRequest:
               InternalErrorNumber = 1002
               InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ex.Message & "   Header Name=" & ExtraRequestHeader.Key & "   Header Value=" & ExtraRequestHeader.Value)
               ReturnValue = False
-              GoTo ErrorWasEncountered_MakeRequest
+              GoTo ErrorWasEncountered_MakePostRequest
             End Try
         End Select
 
@@ -548,7 +548,7 @@ ErrorWasEncountered_MakeGetRequest:
       InternalErrorNumber = 1004
       InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ex.Message)
       ReturnValue = False
-      GoTo ErrorWasEncountered_MakeRequest
+      GoTo ErrorWasEncountered_MakePostRequest
     End Try
 
     RequestStreamOpened = True
@@ -571,7 +571,7 @@ ErrorWasEncountered_MakeGetRequest:
       ReturnValue = False
     End Try
 
-ErrorWasEncountered_MakeRequest:
+ErrorWasEncountered_MakePostRequest:
 
     If Not IsNothing(MyStream) Then
       Try
