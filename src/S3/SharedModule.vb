@@ -31,14 +31,14 @@ Module SharedModule
     Signature &= vbLf 'date
 
     '--- begin special logic to deal with the fact that we can have multiple values for the lists x-amz- headers ---
-    Dim RequestHeaders2 As New Specialized.NameValueCollection
+    Dim AmzRequestHeaders As New Specialized.NameValueCollection
     ' Header names are matched case-insensitively. Repeated values are kept, and indexing the
     ' collection joins them with commas.
     For Each x As String In OrigRequest.Headers
       If InStr(LCase(x), "x-amz-") = 1 Then
         Dim Y() As String = OrigRequest.Headers.GetValues(x)
         For Each z As String In Y
-          RequestHeaders2.Add(x, z)
+          AmzRequestHeaders.Add(x, z)
         Next
       End If
     Next
@@ -46,8 +46,8 @@ Module SharedModule
     ' the machine's locale.
     Dim myComparer As New StringComparer(Globalization.CompareInfo.GetCompareInfo(""), Globalization.CompareOptions.StringSort)
     Dim myHashTable As SortedList = New SortedList(myComparer)
-    For Each x As String In RequestHeaders2.Keys
-      myHashTable.Add(x, RequestHeaders2(x))
+    For Each x As String In AmzRequestHeaders.Keys
+      myHashTable.Add(x, AmzRequestHeaders(x))
     Next
     For Each myDE As DictionaryEntry In myHashTable
       Signature = Signature & LCase(myDE.Key) & ":" & myDE.Value & vbLf
@@ -61,12 +61,12 @@ Module SharedModule
       ' Only valueless subresources and versionId parameters are kept, after one '?'. For
       ' example, "?acl&max-keys=5" and "?max-keys=5&acl" both sign as "?acl".
       Dim myqueries() As String = Split(Mid(Queries, 2), "&")
-      Dim mytempstring As String = ""
+      Dim SubResources As String = ""
       For i = LBound(myqueries) To UBound(myqueries)
-        If myqueries(i) <> "" AndAlso (InStr(myqueries(i), "=") = 0 Or InStr(myqueries(i), "versionId") > 0) Then mytempstring = mytempstring & myqueries(i) & "&"
+        If myqueries(i) <> "" AndAlso (InStr(myqueries(i), "=") = 0 Or InStr(myqueries(i), "versionId") > 0) Then SubResources = SubResources & myqueries(i) & "&"
       Next
-      If mytempstring <> "" Then mytempstring = "?" & Left(mytempstring, Len(mytempstring) - 1)
-      Signature = Signature & mytempstring ' canonical resource
+      If SubResources <> "" Then SubResources = "?" & Left(SubResources, Len(SubResources) - 1)
+      Signature = Signature & SubResources ' canonical resource
     End If
 
     '--- calculate the request signture ---
